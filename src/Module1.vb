@@ -7,7 +7,7 @@ Module Module1
         If (System.Environment.GetCommandLineArgs().Length > 1) Then
             Dim nPort As Integer = 4370
             Dim axCZKEM1 As zkemkeeper.CZKEM = New CZKEM
-            Dim sDeviceIp As String = System.Environment.GetCommandLineArgs().Item(1)
+            Dim sDeviceIp As String = System.Environment.GetCommandLineArgs()(1)
             ' A ":port" suffix overrides the default 4370, e.g. "host:5005".
             Dim nCtr As Integer = sDeviceIp.IndexOf(":")
             If (nCtr > -1) Then
@@ -30,7 +30,7 @@ Module Module1
                     ' Stops each line from resolving external DTDs or entities.
                     xmlDoc.XmlResolver = Nothing
                     Dim x_reader As System.IO.StreamReader
-                    x_reader = My.Computer.FileSystem.OpenTextFileReader(System.Environment.GetCommandLineArgs().Item(2))
+                    x_reader = My.Computer.FileSystem.OpenTextFileReader(System.Environment.GetCommandLineArgs()(2))
                     Do
                         Dim sXmlEntry As String = x_reader.ReadLine()
                         xmlDoc.LoadXml(sXmlEntry)
