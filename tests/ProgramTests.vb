@@ -30,6 +30,7 @@ Public Class ProgramTests
         Dim sReceived As String = New StreamReader(oAccept.Result.GetStream()).ReadToEnd()
         oProcess.WaitForExit()
         oListener.Stop()
+        File.Delete(sFile)
         Assert.Equal(String.Join(vbLf, {"EnableDevice|1|False", "SSR_SetUserInfo|1|7|Ann Lee|12|0|True",
             "SetUserTmpExStr|1|7|0|1|AAA", "SetUserTmpExStr|1|7|6|1|BBB", "SSR_SetUserInfo|1|9|Cy||3|False",
             "RefreshData|1", "EnableDevice|1|True", ""}).Replace("|", vbTab), sReceived)
