@@ -23,50 +23,54 @@ Module Module1
                 ' From here, user and template calls are queued and sent to the terminal only by
                 ' BatchUpdate.
                 Dim bIsStarted As Boolean = axCZKEM1.BeginBatchUpdate(nDevice, nSleep)
-                If (bIsStarted = True) Then
+                Dim x_reader As System.IO.StreamReader = Nothing
+                Try
+                    If (bIsStarted = True) Then
 
-                    Dim xmlDoc As XmlDocument
-                    xmlDoc = New XmlDocument
-                    ' Stops each line from resolving external DTDs or entities.
-                    xmlDoc.XmlResolver = Nothing
-                    Dim x_reader As System.IO.StreamReader
-                    x_reader = My.Computer.FileSystem.OpenTextFileReader(System.Environment.GetCommandLineArgs()(2))
-                    Do
-                        Dim sXmlEntry As String = x_reader.ReadLine()
-                        xmlDoc.LoadXml(sXmlEntry)
-                        Dim xmlUserInfo As XmlElement
-                        xmlUserInfo = xmlDoc.DocumentElement
+                        Dim xmlDoc As XmlDocument
+                        xmlDoc = New XmlDocument
+                        ' Stops each line from resolving external DTDs or entities.
+                        xmlDoc.XmlResolver = Nothing
+                        x_reader = My.Computer.FileSystem.OpenTextFileReader(System.Environment.GetCommandLineArgs()(2))
+                        Do
+                            Dim sXmlEntry As String = x_reader.ReadLine()
+                            ' Blank lines, and an empty file, queue nothing.
+                            If String.IsNullOrWhiteSpace(sXmlEntry) Then Continue Do
+                            xmlDoc.LoadXml(sXmlEntry)
+                            Dim xmlUserInfo As XmlElement
+                            xmlUserInfo = xmlDoc.DocumentElement
 
-                        ' Parsing to Int32 and storing as text rejects non-numeric IDs and drops
-                        ' leading zeros, so "007" is sent as "7".
-                        Dim sEnrollNumber As String = Convert.ToInt32(xmlUserInfo.GetAttribute("enroll_number"))
-                        Dim sName As String = xmlUserInfo.GetAttribute("name")
-                        Dim sPassword As String = xmlUserInfo.GetAttribute("password")
-                        Dim nPrivilege As Integer = Convert.ToInt32(xmlUserInfo.GetAttribute("privilege"))
-                        ' Accepts only "True" or "False" in any letter case; "1" or an empty
-                        ' attribute throws.
-                        Dim bEnabled As Boolean = Convert.ToBoolean(xmlUserInfo.GetAttribute("enabled"))
+                            Dim sEnrollNumber As String = xmlUserInfo.GetAttribute("enroll_number")
+                            Dim sName As String = xmlUserInfo.GetAttribute("name")
+                            Dim sPassword As String = xmlUserInfo.GetAttribute("password")
+                            Dim nPrivilege As Integer = Convert.ToInt32(xmlUserInfo.GetAttribute("privilege"))
+                            ' Accepts only "True" or "False" in any letter case; "1" or an empty
+                            ' attribute throws.
+                            Dim bEnabled As Boolean = Convert.ToBoolean(xmlUserInfo.GetAttribute("enabled"))
 
-                        Dim bIsSet2 As Boolean
-                        bIsSet2 = axCZKEM1.SSR_SetUserInfo(nDevice, sEnrollNumber, sName, sPassword, nPrivilege, bEnabled)
-                        ' Templates are queued only for users the terminal accepted.
-                        If (bIsSet2 = True) Then
-                            ' Matches "row" elements at any depth, not only direct children.
-                            For Each el As XmlElement In xmlUserInfo.GetElementsByTagName("row")
-                                Dim nFinger_Index As Integer = Convert.ToInt32(el.GetAttribute("finger_index"))
-                                Dim nFlag As Integer = Convert.ToInt32(el.GetAttribute("flag"))
-                                Dim sTemplate As String = el.GetAttribute("tmp_data")
+                            Dim bIsSet2 As Boolean
+                            bIsSet2 = axCZKEM1.SSR_SetUserInfo(nDevice, sEnrollNumber, sName, sPassword, nPrivilege, bEnabled)
+                            ' Templates are queued only for users the terminal accepted.
+                            If (bIsSet2 = True) Then
+                                ' Matches "row" elements at any depth, not only direct children.
+                                For Each el As XmlElement In xmlUserInfo.GetElementsByTagName("row")
+                                    Dim nFinger_Index As Integer = Convert.ToInt32(el.GetAttribute("finger_index"))
+                                    Dim nFlag As Integer = Convert.ToInt32(el.GetAttribute("flag"))
+                                    Dim sTemplate As String = el.GetAttribute("tmp_data")
 
-                                axCZKEM1.SetUserTmpExStr(nDevice, sEnrollNumber, nFinger_Index, nFlag, sTemplate)
-                            Next
-                        End If
-                    Loop Until x_reader.EndOfStream
-                    x_reader.Close()
-                    axCZKEM1.BatchUpdate(nDevice)
-                    axCZKEM1.RefreshData(nDevice)
+                                    axCZKEM1.SetUserTmpExStr(nDevice, sEnrollNumber, nFinger_Index, nFlag, sTemplate)
+                                Next
+                            End If
+                        Loop Until x_reader.EndOfStream
+                        axCZKEM1.BatchUpdate(nDevice)
+                        axCZKEM1.RefreshData(nDevice)
+                    End If
+                Finally
+                    ' Even when the batch fails to start or a line fails, the terminal is re-enabled and released.
+                    If x_reader IsNot Nothing Then x_reader.Close()
                     axCZKEM1.EnableDevice(nDevice, True)
                     axCZKEM1.Disconnect()
-                End If
+                End Try
             Else
                 Dim nErrorCode As Integer
                 axCZKEM1.GetLastError(nErrorCode)

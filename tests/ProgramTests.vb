@@ -15,13 +15,10 @@ Public Class ProgramTests
         Return sOut
     End Function
 
-    <Fact>
-    Public Sub SendsAcceptedUsersAndTheirTemplatesInOneBatch()
+    ' Runs the program on a file of these lines and returns what the terminal received.
+    Private Shared Function Upload(ByVal aLines() As String) As String
         Dim sFile As String = Path.GetTempFileName()
-        File.WriteAllLines(sFile, {
-            "<user enroll_number=""007"" name=""Ann Lee"" password=""12"" privilege=""0"" enabled=""True""><row finger_index=""0"" flag=""1"" tmp_data=""AAA""/><row finger_index=""6"" flag=""1"" tmp_data=""BBB""/></user>",
-            "<user enroll_number=""8"" name=""Bob"" password="""" privilege=""9"" enabled=""true""><row finger_index=""1"" flag=""1"" tmp_data=""CCC""/></user>",
-            "<user enroll_number=""9"" name=""Cy"" password="""" privilege=""3"" enabled=""False""/>"})
+        File.WriteAllLines(sFile, aLines)
         Dim oListener As New TcpListener(IPAddress.Loopback, 0)
         oListener.Start()
         Dim oProcess As Process = Start("127.0.0.1:" & CType(oListener.LocalEndpoint, IPEndPoint).Port & " " & sFile)
@@ -31,9 +28,21 @@ Public Class ProgramTests
         oProcess.WaitForExit()
         oListener.Stop()
         File.Delete(sFile)
-        Assert.Equal(String.Join(vbLf, {"EnableDevice|1|False", "SSR_SetUserInfo|1|7|Ann Lee|12|0|True",
-            "SetUserTmpExStr|1|7|0|1|AAA", "SetUserTmpExStr|1|7|6|1|BBB", "SSR_SetUserInfo|1|9|Cy||3|False",
-            "RefreshData|1", "EnableDevice|1|True", ""}).Replace("|", vbTab), sReceived)
+        Return sReceived.Replace(vbTab, "|")
+    End Function
+
+    <Fact>
+    Public Sub SendsAcceptedUsersAndTheirTemplatesInOneBatch()
+        Assert.Equal(String.Join(vbLf, {"EnableDevice|1|False", "SSR_SetUserInfo|1|007|Ann Lee|12|0|True",
+            "SetUserTmpExStr|1|007|0|1|AAA", "SetUserTmpExStr|1|007|6|1|BBB", "SSR_SetUserInfo|1|9|Cy||3|False",
+            "RefreshData|1", "EnableDevice|1|True", ""}), Upload({
+            "<user enroll_number=""007"" name=""Ann Lee"" password=""12"" privilege=""0"" enabled=""True""><row finger_index=""0"" flag=""1"" tmp_data=""AAA""/><row finger_index=""6"" flag=""1"" tmp_data=""BBB""/></user>",
+            "",
+            "<user enroll_number=""8"" name=""Bob"" password="""" privilege=""9"" enabled=""true""><row finger_index=""1"" flag=""1"" tmp_data=""CCC""/></user>",
+            "<user enroll_number=""9"" name=""Cy"" password="""" privilege=""3"" enabled=""False""/>"}))
+        ' A line that fails sends nothing of the batch, but the terminal is still re-enabled.
+        Assert.Equal("EnableDevice|1|False" & vbLf & "EnableDevice|1|True" & vbLf, Upload({
+            "<user enroll_number=""9"" name=""Cy"" password="""" privilege=""admin"" enabled=""False""/>"}))
     End Sub
 
     <Fact>
