@@ -48,10 +48,10 @@ Module Module1
                             ' attribute throws.
                             Dim bEnabled As Boolean = Convert.ToBoolean(xmlUserInfo.GetAttribute("enabled"))
 
-                            Dim bIsSet2 As Boolean
-                            bIsSet2 = axCZKEM1.SSR_SetUserInfo(nDevice, sEnrollNumber, sName, sPassword, nPrivilege, bEnabled)
+                            Dim bIsUserSet As Boolean
+                            bIsUserSet = axCZKEM1.SSR_SetUserInfo(nDevice, sEnrollNumber, sName, sPassword, nPrivilege, bEnabled)
                             ' Templates are queued only for users the terminal accepted.
-                            If (bIsSet2 = True) Then
+                            If (bIsUserSet = True) Then
                                 ' Matches "row" elements at any depth, not only direct children.
                                 For Each el As XmlElement In xmlUserInfo.GetElementsByTagName("row")
                                     Dim nFinger_Index As Integer = Convert.ToInt32(el.GetAttribute("finger_index"))
