@@ -16,13 +16,13 @@ Module Module1
             End If
             Dim bIsConnected As Boolean = axCZKEM1.Connect_Net(sDeviceIp, nPort)
             If (bIsConnected = True) Then
-                Dim nSleep As Integer = 1
+                Dim nUpdateFlag As Integer = 1
                 Dim nDevice As Integer = 1
                 ' The terminal stays disabled until the batch is sent and its data refreshed.
                 axCZKEM1.EnableDevice(nDevice, False)
                 ' From here, user and template calls are queued and sent to the terminal only by
                 ' BatchUpdate.
-                Dim bIsStarted As Boolean = axCZKEM1.BeginBatchUpdate(nDevice, nSleep)
+                Dim bIsStarted As Boolean = axCZKEM1.BeginBatchUpdate(nDevice, nUpdateFlag)
                 Dim x_reader As System.IO.StreamReader = Nothing
                 Try
                     If (bIsStarted = True) Then

@@ -33,7 +33,7 @@ Public Class CZKEM
         Return Send(False, "RefreshData", nMachine)
     End Function
 
-    Public Function BeginBatchUpdate(ByVal nMachine As Integer, ByVal nFlag As Integer) As Boolean
+    Public Function BeginBatchUpdate(ByVal nMachine As Integer, ByVal nUpdateFlag As Integer) As Boolean
         oQueue = New List(Of String)
         Return True
     End Function
