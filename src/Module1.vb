@@ -9,10 +9,10 @@ Module Module1
             Dim axCZKEM1 As zkemkeeper.CZKEM = New CZKEM
             Dim sDeviceIp As String = System.Environment.GetCommandLineArgs()(1)
             ' A ":port" suffix overrides the default 4370, e.g. "host:5005".
-            Dim nCtr As Integer = sDeviceIp.IndexOf(":")
-            If (nCtr > -1) Then
-                nPort = Convert.ToInt32(sDeviceIp.Substring(nCtr + 1))
-                sDeviceIp = sDeviceIp.Substring(0, nCtr)
+            Dim nColonIndex As Integer = sDeviceIp.IndexOf(":")
+            If (nColonIndex > -1) Then
+                nPort = Convert.ToInt32(sDeviceIp.Substring(nColonIndex + 1))
+                sDeviceIp = sDeviceIp.Substring(0, nColonIndex)
             End If
             Dim bIsConnected As Boolean = axCZKEM1.Connect_Net(sDeviceIp, nPort)
             If (bIsConnected = True) Then
